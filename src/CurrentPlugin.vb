@@ -88,6 +88,8 @@ Public Class CurrentPlugin
         RegisterWebPage(configPageName, "Config", "Configuration")
         ' The key is Nothing and the text is what ActionName returns for action 1.
         actions.Add(Nothing, "Send a command to selected fan")
+        ' Trigger 1 is TriggerTypes.WithoutSubtriggers: it has no sub-triggers, so its value is Nothing.
+        triggers.Add(Nothing, "The random value is lower than the chosen value")
 
         'Timer invokes event every {settings.timer_interval} milliseconds
         updateTimer = New System.Threading.Timer(New TimerCallback _

@@ -54,8 +54,6 @@ Public Class ECOFanClass
         Dim RecvBytes As Byte()
         Dim destPoint As IPEndPoint
         Dim ipAddr As IPAddress
-        ipAddr = IPAddress.Parse(ipadresse)
-        destPoint = New IPEndPoint(ipAddr, 4000)
         ' initialize UDP socket with a target ip and port
         sock.ExclusiveAddressUse = False
         sock.Client.SetSocketOption(SocketOptionLevel.Socket,
@@ -64,6 +62,8 @@ Public Class ECOFanClass
         ' The empty array means callers test Length instead of Nothing.
         ReDim RecvBytes(-1)
         Try
+            ipAddr = IPAddress.Parse(ipadresse)
+            destPoint = New IPEndPoint(ipAddr, 4000)
             sock.Connect(ipadresse, 4000)
 
             Dim send As Byte() = New Byte() {&H6D, &H6F, &H62, &H69, &H6C, &H65, &H1, &H0, &HD, &HA}
