@@ -61,6 +61,7 @@ Namespace HSCF.Communication.ScsServices.Channel
         Private ReadOnly pending As New Dictionary(Of Integer, PendingCall)
         Private ReadOnly proxies As New Dictionary(Of Type, Object)
         Private nextId As Integer
+        Private serving As Integer
         Private open As Boolean = True
 
         Public Event Closed As EventHandler
@@ -190,6 +191,7 @@ Namespace HSCF.Communication.ScsServices.Channel
 
         Private Sub Serve(ByVal incoming As CallMessage)
             currentChannel = Me
+            Interlocked.Increment(serving)
             Dim reply As New ReplyMessage With {.Id = incoming.Id}
             Try
                 Dim served As Type = localObject.GetType()
@@ -211,6 +213,16 @@ Namespace HSCF.Communication.ScsServices.Channel
                 Write(bytes)
             Catch ex As Exception
             End Try
+            Interlocked.Decrement(serving)
+        End Sub
+
+        ''' <summary>
+        ''' Closes the connection once the calls that came in on it have answered, or after five
+        ''' seconds.
+        ''' </summary>
+        Public Sub Disconnect()
+            SpinWait.SpinUntil(Function() serving = 0, 5000)
+            Close()
         End Sub
 
         Public Sub Close()
@@ -310,7 +322,7 @@ Namespace HSCF.Communication.ScsServices.Client
         End Sub
 
         Public Sub Disconnect() Implements IScsServiceClient(Of T).Disconnect
-            If channel IsNot Nothing Then channel.Close()
+            If channel IsNot Nothing Then channel.Disconnect()
         End Sub
 
         Public ReadOnly Property ServiceProxy As T Implements IScsServiceClient(Of T).ServiceProxy
