@@ -138,10 +138,8 @@ Namespace HomeSeerAPI
             Public ControlUse As ePairControlUse
             Public Render As Enums.CAPIControlType
             Public IncludeValues As Boolean
-            Public ControlStatus As ePairStatusControl
 
             Public Sub New(ByVal statusControl As ePairStatusControl)
-                ControlStatus = statusControl
             End Sub
         End Class
 
