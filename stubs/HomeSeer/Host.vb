@@ -24,8 +24,17 @@ Public Class HostDevice
         Props("devValue") = 0.0
     End Sub
 
+    ''' <summary>
+    ''' The property's value, or Nothing where the device has none.
+    ''' </summary>
+    Public Function Prop(ByVal propertyName As String) As Object
+        Dim value As Object = Nothing
+        Props.TryGetValue(propertyName, value)
+        Return value
+    End Function
+
     Public Function Text(ByVal propertyName As String) As String
-        Return If(TryCast(If(Props.ContainsKey(propertyName), Props(propertyName), Nothing), String), "")
+        Return If(TryCast(Prop(propertyName), String), "")
     End Function
 
     Public ReadOnly Property Value As Double
@@ -36,7 +45,7 @@ Public Class HostDevice
 
     Public ReadOnly Property Children As List(Of Integer)
         Get
-            Return If(TryCast(If(Props.ContainsKey("AssociatedDevices"), Props("AssociatedDevices"), Nothing), List(Of Integer)), New List(Of Integer))
+            Return If(TryCast(Prop("AssociatedDevices"), List(Of Integer)), New List(Of Integer))
         End Get
     End Property
 
@@ -250,7 +259,7 @@ Public Class Host
         Get
             Dim dv As HostDevice = Device(ref)
             SyncLock Devices
-                Return Copy(If(dv.Props.ContainsKey(propertyName), dv.Props(propertyName), Nothing))
+                Return Copy(dv.Prop(propertyName))
             End SyncLock
         End Get
         Set(ByVal value As Object)
