@@ -1245,11 +1245,10 @@ Public Class CurrentPlugin
 
     Public Function PostBackProc(ByVal page As String, ByVal data As String, ByVal user As String, ByVal userRights As Integer) As String
         webPage = SelectPage(page)
-        ' Runs before the page handles the posted data, so it uses the location as it stands
-        ' before this post. A location changed by this post is only acted on at the next postback.
-        CheckAndCreateDevices(Settings.Location)
         ' A late-bound call on an Object, so a missing member fails only at run time.
-        Return webPage.postBackProc(page, data, user, userRights)
+        PostBackProc = webPage.postBackProc(page, data, user, userRights)
+        ' Runs after the page has stored the posted data, so it acts on the location this post set.
+        CheckAndCreateDevices(Settings.Location)
 
     End Function
 
