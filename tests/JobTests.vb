@@ -49,15 +49,12 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub ConfigPage_ShowsSettingsStoresAPostAndMakesTheFanOnTheNextPost()
+    Public Sub ConfigPage_ShowsSettingsStoresAPostAndMakesThePostedFanOnThatPostOnly()
         Assert.Contains("name='Location2' value='Loft'", Plugin.GetPagePlugin("ECOFanConfig", "", 0, ""))
 
-        Plugin.PostBackProc("ECOFanConfig", "Location=127.0.0.22&TimerInterval=2147483646", "", 0)
+        Assert.Equal("", Plugin.PostBackProc("ECOFanConfig", "Location=127.0.0.22&TimerInterval=2147483646", "", 0))
         Assert.Contains("Location=127.0.0.22", Ini())
         Assert.Contains("TimerInterval=2147483646", Ini())
-        Assert.DoesNotContain(Host.Devices.Values, Function(d) d.Text("Name") = "127.0.0.22")
-
-        Plugin.PostBackProc("ECOFanConfig", "Save=Save", "", 0)
         Dim root As HomeSeer.HostDevice = Dev("127.0.0.22", "127.0.0.22")
         Assert.Equal("ECOFan Root", root.Text("Device_Type_String"))
         Dim children As List(Of HomeSeer.HostDevice) = Host.Devices.Values.Where(Function(d) d.Text("Location") = "127.0.0.22" AndAlso d.Text("Device_Type_String") = "ECOFan Child").ToList()
@@ -72,7 +69,6 @@ Public Class JobTests
     <Fact>
     Public Sub Poll_MarksTheRootConnectedAndCopiesTheFansValuesThenDisconnected()
         Plugin.PostBackProc("ECOFanConfig", "Location=127.0.0.21", "", 0)
-        Plugin.PostBackProc("ECOFanConfig", "Save=Save", "", 0)
         Dim root As HomeSeer.HostDevice = Dev("127.0.0.21", "127.0.0.21")
         Using fan As New FakeFan("127.0.0.21")
             fan.Answer(Text.Encoding.ASCII.GetBytes("master").Concat(New Byte() {3, 1, 4, 3, 9, 2, &H12, 45}).Concat(New Byte(11) {}).ToArray())
