@@ -1436,7 +1436,7 @@ Public Class CurrentPlugin
 
             Dim ParentDevice As DeviceClass = hs.GetDeviceByRef(ECOFanCId)
 
-            For i As Integer = 0 To 13
+            For i As Integer = 0 To 25
                 ' The case number fixes the creation order and the slot each child ref lands in.
                 Select Case i
                     Case 12 'humsensor
@@ -1478,6 +1478,10 @@ Public Class CurrentPlugin
                         ECOFanChildren(0, i + 1) = devicenr
                     Case 19  'humidity
                         Dim devicenr As Integer = CreateChildDeviceH("Humidity")
+                        If devicenr > 0 Then ParentDevice.AssociatedDevice_Add(hs, devicenr)
+                        ECOFanChildren(0, i + 1) = devicenr
+                    Case 8  'humtresh
+                        Dim devicenr As Integer = CreateChildDeviceJ("HumTresh")
                         If devicenr > 0 Then ParentDevice.AssociatedDevice_Add(hs, devicenr)
                         ECOFanChildren(0, i + 1) = devicenr
                     Case 9  'alarmstat

@@ -58,7 +58,7 @@ Public Class JobTests
         Dim root As HomeSeer.HostDevice = Dev("127.0.0.22", "127.0.0.22")
         Assert.Equal("ECOFan Root", root.Text("Device_Type_String"))
         Dim children As List(Of HomeSeer.HostDevice) = Host.Devices.Values.Where(Function(d) d.Text("Location") = "127.0.0.22" AndAlso d.Text("Device_Type_String") = "ECOFan Child").ToList()
-        Assert.Equal(13, children.Count)
+        Assert.Equal(24, children.Count)
         Assert.Equal(children.Select(Function(d) d.Ref), root.Children)
 
         Dim count As Integer = Host.Devices.Count
