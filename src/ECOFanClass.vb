@@ -47,7 +47,7 @@ Public Class ECOFanClass
 
     ''' <summary>
     ''' Sends a fixed status request to UDP port 4000 and returns the first datagram received. An
-    ''' exception is logged, and an empty array is returned.
+    ''' exception is logged, and it or no reply within two seconds gives an empty array.
     ''' </summary>
     Public Function SndRec(cmdBytes As Byte(), ipadresse As String)
         Dim sock As New UdpClient()
@@ -70,11 +70,12 @@ Public Class ECOFanClass
             ' Send the byte array
             sock.Send(send, send.Length)
 
-            ' Receive the reply
-            RecvBytes = sock.Receive(destPoint)
-            sock.Close()
+            ' Receive the reply, if one is waiting within two seconds
+            If sock.Client.Poll(2000000, SelectMode.SelectRead) Then RecvBytes = sock.Receive(destPoint)
         Catch ex As Exception
             Console.WriteLine(ex.ToString())
+        Finally
+            sock.Close()
         End Try
         Return RecvBytes
     End Function
@@ -109,6 +110,7 @@ Public Class ECOFanClass
         Catch ex As Exception
             Console.WriteLine(ex.ToString())
         End Try
+        sock.Close()
         Return iBytesSent
     End Function
 
@@ -151,11 +153,11 @@ Public Class ECOFanClass
             If Left(statusS, 6) = "master" Then
                 statusS = Right(statusS, statusS.Length - 6)
                 Dim statusaval As Integer
-                ' Index 6 is the first byte after the prefix. The bound comes from the shortened
-                ' string, so a 40-byte reply gives i from 6 to 28. Each record is a tag followed
-                ' by value bytes. The skip inside a case, plus the increment below it, plus Next,
-                ' moves to the next tag. A tag not listed here is taken to have one value byte.
-                For i As Integer = 6 To statusS.Length - 6
+                ' Index 6 is the first byte after the prefix. The bound is the last index that has
+                ' a byte after it, so a 40-byte reply gives i from 6 to 38. Each record is a tag
+                ' followed by value bytes. The skip inside a case, plus the increment below it, plus
+                ' Next, moves to the next tag. A tag not listed here is taken to have one value byte.
+                For i As Integer = 6 To RecvBytes.Length - 2
                     Select Case RecvBytes(i)
                         Case Is = &H3
                             statusaval = Val(RecvBytes(i + 1))
@@ -174,6 +176,7 @@ Public Class ECOFanClass
                             ECOFan1.Humidity = statusaval
                         Case Is = &HB
                             statusaval = Val(RecvBytes(i + 1))
+                            ECOFan1.HumTresh = statusaval
                             Console.WriteLine("Fuktgrense : " & Str(statusaval))
                         Case Is = &H15
                             statusaval = Val(RecvBytes(i + 1))
@@ -250,6 +253,8 @@ Public Class ECOFanClass
             ' A tag whose value bytes run past the end of the reply throws here. Fields set before
             ' that point keep their new values.
             Console.WriteLine(ex.ToString())
+        Finally
+            sock.Close()
         End Try
 
         Return ECOFan1

@@ -71,15 +71,19 @@ Public Class JobTests
         Plugin.PostBackProc("ECOFanConfig", "Location=127.0.0.21", "", 0)
         Dim root As HomeSeer.HostDevice = Dev("127.0.0.21", "127.0.0.21")
         Using fan As New FakeFan("127.0.0.21")
-            fan.Answer(Text.Encoding.ASCII.GetBytes("master").Concat(New Byte() {3, 1, 4, 3, 9, 2, &H12, 45}).Concat(New Byte(11) {}).ToArray())
+            fan.Answer(Text.Encoding.ASCII.GetBytes("master").Concat(New Byte() {3, 1, 4, 3, 9, 2, &HB, 55, &H12, 45}).ToArray())
             Assert.True(Tick(Function() Dev("FilterEOLMessage", "127.0.0.21").Value = 45))
         End Using
         Assert.Equal(1.0, root.Value)
         Assert.Equal(1.0, Dev("Power", "127.0.0.21").Value)
         Assert.Equal(3.0, Dev("Speed", "127.0.0.21").Value)
         Assert.Equal(2.0, Dev("Mode", "127.0.0.21").Value)
+        Assert.Equal(55.0, Dev("HumTresh", "127.0.0.21").Value)
 
-        Assert.True(Tick(Function() root.Value = 0))
+        Using silent As New FakeFan("127.0.0.21")
+            Assert.True(Tick(Function() Dev("Power", "127.0.0.21").Value = 0))
+        End Using
+        Assert.True(Threading.SpinWait.SpinUntil(Function() root.Value = 0, 10000))
     End Sub
 
     <Fact>

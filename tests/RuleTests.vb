@@ -24,7 +24,7 @@ Public Class RuleTests
     <Fact>
     Public Sub StatusReq_ReadsOneAndMultiByteRecordsIntoTheirFields()
         Dim records As Byte() = {3, 1, &HE, 1, 2, 3, 9, &H1C, 10, 0, 0, 7, 0, &H1F, 1, 0, &H25, 42, 0, 4, 2}
-        Dim fan As ECOFanClass = Status(Text.Encoding.ASCII.GetBytes("master").Concat(records).Concat(New Byte(11) {}).ToArray())
+        Dim fan As ECOFanClass = Status(Text.Encoding.ASCII.GetBytes("master").Concat(records).ToArray())
         Assert.Equal(1, fan.Connected)
         Assert.Equal(1, fan.Power)
         Assert.Equal(6, fan.PNTimerCountdown)

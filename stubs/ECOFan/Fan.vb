@@ -99,8 +99,8 @@ Module Fan
     End Function
 
     ''' <summary>
-    ''' "master", the records, then twelve bytes, since StatusReq stops reading twelve bytes short of
-    ''' the end. A timer's value is spread over the first three of its four bytes, which StatusReq adds.
+    ''' "master", then the records. A timer's value is spread over the first three of its four bytes,
+    ''' which StatusReq adds.
     ''' </summary>
     Private Function StatusReply() As Byte()
         Dim reply As New List(Of Byte)(Encoding.ASCII.GetBytes("master"))
@@ -121,7 +121,6 @@ Module Fan
                     If record.Item3 = 2 Then reply.Add(0)
             End Select
         Next
-        reply.AddRange(New Byte(11) {})
         Return reply.ToArray()
     End Function
 End Module
