@@ -324,6 +324,7 @@ Public Class CurrentPlugin
             ECOFanCmd(3) = {6, 0}
             ECOFanCmd(4) = {6, 1}
             ECOFanCmd(5) = {6, 2}
+            ECOFanCmd(6) = {9, 0}
             ECOFanCmd(7) = {9, 1}
             ECOFanCmd(8) = {9, 2}
             ECOFanCmd(9) = {3, 0}
@@ -442,7 +443,7 @@ Public Class CurrentPlugin
                     Select Case (CAPI.ControlValue)
                         Case 0
                             If dv.devValue(hs) <> 0 Then
-                                ECOFan.SendUDP(ECOFanCmd(0), addr)
+                                ECOFan.SendUDP(ECOFanCmd(6), addr)
                                 hs.SetDeviceValueByRef(CAPI.Ref, (0), True)
                             End If
                             Log("Mode was set to Normal " & addr, LogType.Normal)
@@ -475,7 +476,7 @@ Public Class CurrentPlugin
                     Select Case (CAPI.ControlValue)
                         Case 1
                             If dv.devValue(hs) <> 1 Then
-                                ECOFan.SendUDP(ECOFanCmd(17), addr)
+                                ECOFan.SendUDP(ECOFanCmd(11), addr)
                                 hs.SetDeviceValueByRef(CAPI.Ref, CAPI.ControlValue, True)
                             End If
                             Log("HumSensorStat was set to " & CAPI.ControlValue & " " & addr, LogType.Normal)
@@ -510,11 +511,11 @@ Public Class CurrentPlugin
                 ' does nothing.
                 Case "Humidity"
                 Case "HumTresh"
-                    ' The byte sent is the device's currently stored value, not CAPI.ControlValue,
-                    ' and the stored value is not updated here. A stored value above 255 makes
-                    ' CByte throw.
-                    ECOFanCmd(14)(1) = CByte(dv.devValue(hs))
+                    ' The byte sent is the requested value, which is then stored. A value above 255
+                    ' makes CByte throw.
+                    ECOFanCmd(14)(1) = CByte(CAPI.ControlValue)
                     ECOFan.SendUDP(ECOFanCmd(14), addr)
+                    hs.SetDeviceValueByRef(CAPI.Ref, CAPI.ControlValue, True)
                 Case "AlarmStat"
 
                 Case "RelaySensorStat"

@@ -94,7 +94,10 @@ Public Class JobTests
             Dim manSpeed As Integer = NewDevice("ManSpeed", "ECOFan Child", "127.0.0.23")
             Dim humTresh As Integer = NewDevice("HumTresh", "ECOFan Child", "127.0.0.23")
             Dim overide As Integer = NewDevice("Overide", "ECOFan Child", "127.0.0.23")
+            Dim mode As Integer = NewDevice("Mode", "ECOFan Child", "127.0.0.23")
+            Dim humSensorStat As Integer = NewDevice("HumSensorStat", "ECOFan Child", "127.0.0.23")
             Host.SetDeviceValueByRef(humTresh, 60, False)
+            Host.SetDeviceValueByRef(mode, 1, False)
 
             Control(speed, 3)
             Assert.Equal(Frame(4, 3), fan.Receive())
@@ -111,8 +114,13 @@ Public Class JobTests
             Assert.Equal(120.0, Host.Device(manSpeed).Value)
 
             Control(humTresh, 70)
-            Assert.Equal(Frame(11, 60), fan.Receive())
-            Assert.Equal(60.0, Host.Device(humTresh).Value)
+            Assert.Equal(Frame(11, 70), fan.Receive())
+            Assert.Equal(70.0, Host.Device(humTresh).Value)
+
+            Control(mode, 0)
+            Assert.Equal(Frame(9, 0), fan.Receive())
+            Control(humSensorStat, 1)
+            Assert.Equal(Frame(21, 1), fan.Receive())
 
             Control(overide, 0)
             Assert.Equal(0, fan.Waiting)
