@@ -1022,9 +1022,9 @@ Public Class CurrentPlugin
         Catch ex As Exception
             Log("Error executing action: " & ex.Message, LogType.Error)
         End Try
-        ' Returns True when no name matched and also after a logged exception. False is returned
-        ' only when there is no saved data.
-        Return TrueFalse
+        ' Returns False when no name matched, after a logged exception and when there is no saved
+        ' data.
+        Return False
     End Function
 
     Public Function ActionConfigured(ByVal ActInfo As HomeSeerAPI.IPlugInAPI.strTrigActInfo) As Boolean
@@ -1409,7 +1409,7 @@ Public Class CurrentPlugin
 
     ''' <summary>
     ''' Creates a root named after the address plus its children, but only when no device of this
-    ''' plug-in has a name containing that address. Returns 0 when one exists, otherwise the ref
+    ''' plug-in has a name that gives that address. Returns 0 when one exists, otherwise the ref
     ''' array.
     ''' </summary>
     Public Function CheckAndCreateDevices(ByVal ipadresse As String) As Object
@@ -1421,9 +1421,9 @@ Public Class CurrentPlugin
         ' 27 slots: slot 0 holds the root ref, and slot i + 1 the child made for case i.
         Dim ECOFanChildren(0, 26) As Integer
 
-        ' A substring match on device names. An existing name containing the searched text counts,
-        ' so "fan1" is found inside "fan12" and no new root is made.
-        Dim devcount = Aggregate dv In ECOFanList Where dv.Name(hs).Contains(ipadresse) Into Count()
+        ' The address is read from each name as the poll loop reads it, so "fan1" is not found
+        ' inside "fan12".
+        Dim devcount = Aggregate dv In ECOFanList Where dv.Name(hs).Replace("ECOFan ", String.Empty).Split(" "c)(0) = ipadresse Into Count()
         If devcount > 0 Then
             Log("Creating ECOFan Device " + ipadresse, LogType.Normal)
             ECOFanCreated = 0
@@ -1873,7 +1873,7 @@ Public Class CurrentPlugin
 
         vgpair = New VSVGPairs.VGPair
         vgpair.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vgpair.Set_Value = 100
+        vgpair.Set_Value = 255
         vgpair.Graphic = "images/checkbox_hvr.png"
         hs.DeviceVGP_AddPair(devRef, vgpair)
 
@@ -2399,7 +2399,7 @@ Public Class CurrentPlugin
         vgpair = New VSVGPairs.VGPair
         vgpair.PairType = VSVGPairs.VSVGPairType.SingleValue
         vgpair.Set_Value = 2
-        vgpair.Graphic = "images/homeseer/status/fan-state-on.png.png"
+        vgpair.Graphic = "images/homeseer/status/fan-state-on.png"
         hs.DeviceVGP_AddPair(devRef, vgpair)
 
         Return devRef

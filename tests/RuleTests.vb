@@ -95,7 +95,7 @@ Public Class RuleTests
 
     <Fact>
     Public Sub CheckAndCreateDevices_AnswersZeroWhenADeviceNameHoldsTheAddress()
-        NewDevice("fan12", "ECOFan Root")
+        NewDevice("ECOFan fan1", "ECOFan Root")
         Dim count As Integer = Host.Devices.Count
         Assert.Equal(0, Main.plugin.CheckAndCreateDevices("fan1"))
         Assert.Equal(count, Host.Devices.Count)
