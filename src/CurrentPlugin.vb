@@ -444,7 +444,7 @@ Public Class CurrentPlugin
                         Case 0
                             If dv.devValue(hs) <> 0 Then
                                 ECOFan.SendUDP(ECOFanCmd(6), addr)
-                                hs.SetDeviceValueByRef(CAPI.Ref, (0), True)
+                                hs.SetDeviceValueByRef(CAPI.Ref, 0, True)
                             End If
                             Log("Mode was set to Normal " & addr, LogType.Normal)
                         Case 1
@@ -607,7 +607,7 @@ Public Class CurrentPlugin
             If Not IsValidTrigger(TriggerNumber) Then
                 Return 0
             Else
-                Dim t As classes.Trigger = CType(triggers.Item(TriggerNumber), classes.Trigger)
+                Dim t As classes.Trigger = triggers.Item(TriggerNumber)
                 If Not t Is Nothing Then
                     Return t.Count
                 Else
@@ -631,7 +631,7 @@ Public Class CurrentPlugin
             '***** Return the conditions' name, depending on the trigger to which it belongs and the condition's number. *****
             '***** Note that trigger and condition numbering begin at one, so adjust for zero-based arrays.              *****
             If IsValidSubTrigger(TriggerNumber, SubTriggerNumber) Then
-                Dim t As classes.Trigger = CType(triggers.Item(TriggerNumber), classes.Trigger)
+                Dim t As classes.Trigger = triggers.Item(TriggerNumber)
                 Return Name & ": " & t(SubTriggerNumber - 1)
             Else
                 Return ""
@@ -667,7 +667,7 @@ Public Class CurrentPlugin
 
         If Not TrigIn <= 0 Then
             If Not TrigIn > triggers.Count() Then
-                t = CType(triggers.Item(TrigIn), classes.Trigger)
+                t = triggers.Item(TrigIn)
                 If Not t Is Nothing Then
                     If SubTrigIn > 0 AndAlso SubTrigIn <= t.Count Then
                         Return True
@@ -1297,13 +1297,13 @@ Public Class CurrentPlugin
                 Exit Sub
             End If
             ' The root is marked 1 before the status request and corrected right after it.
-            hs.SetDeviceValueByRef(dv.Ref(hs), (1), False)
+            hs.SetDeviceValueByRef(dv.Ref(hs), 1, False)
             Dim ECOFan As New ECOFanClass
-            Dim currentfan As ECOFanClass = CType(ECOFan.StatusReq(dv.Ref(hs), ipadres, ECOFan), ECOFanClass)
+            Dim currentfan As ECOFanClass = ECOFan.StatusReq(dv.Ref(hs), ipadres, ECOFan)
             ' Replaces the provisional 1 with the polled connection state. Root writes pass False
             ' as the third argument while child writes pass True, so only child value changes are
             ' raised as events.
-            hs.SetDeviceValueByRef(dv.Ref(hs), (currentfan.Connected), False)
+            hs.SetDeviceValueByRef(dv.Ref(hs), currentfan.Connected, False)
             'update stuff regarding device status (connected or disconnected)
 
             'look for all child devices to master device and update status.  
@@ -1317,40 +1317,40 @@ Public Class CurrentPlugin
                     Select Case _DeviceClass.Name(hs)
                         Case "HumSensor"
                         Case "Power"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), (currentfan.Power), True)
+                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.Power, True)
                         Case "Overide"
                         Case "Speed"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), (currentfan.Speed), True)
+                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.Speed, True)
                         Case "EcoMode"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), (currentfan.EcoMode), True)
+                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.EcoMode, True)
                         Case "Mode"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), (currentfan.Mode), True)
+                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.Mode, True)
                         Case "ManSpeed"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), (currentfan.ManSpeed), True)
+                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.ManSpeed, True)
                         Case "HumSensorStat"
                         Case "10v Sensor"
                         Case "Humidity"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), (currentfan.Humidity), True)
+                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.Humidity, True)
                         Case "HumTresh"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), (currentfan.HumTresh), True)
+                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.HumTresh, True)
                         Case "AlarmStat"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), (currentfan.AlarmStat), True)
+                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.AlarmStat, True)
                         Case "RelaySensorStat"
                         Case "PNTimerCountdown"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), (currentfan.PNTimerCountdown), True)
+                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.PNTimerCountdown, True)
                         Case "CurrentNightTimer"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), (currentfan.CurrentNightTimer), True)
+                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.CurrentNightTimer, True)
                         Case "CurrentPartyTimer"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), (currentfan.CurrentPartyTimer), True)
+                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.CurrentPartyTimer, True)
                         Case "CurrentDeactTimer"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), (currentfan.CurrentDeactTimer), True)
+                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.CurrentDeactTimer, True)
                         Case "FilterEOLMessage"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), (currentfan.FilterEOLMessage), True)
+                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.FilterEOLMessage, True)
                         Case "RelaySensor"
                         Case "BoostMode"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), (currentfan.BoostMode), True)
+                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.BoostMode, True)
                         Case "10v SensorActTresh"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), (currentfan.i10vSensorActTresh), True)
+                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.i10vSensorActTresh, True)
                         Case "10v SensorStat"
                         Case "SlaveDivSearch"
                         Case "SeachResponseIp"
@@ -1400,7 +1400,7 @@ Public Class CurrentPlugin
         Dim nx As TimeSpan = TimeSpan.FromMilliseconds(Math.Ceiling _
                 (Now.TimeOfDay.TotalMilliseconds / Settings.TimerInterval) * _
                 Settings.TimerInterval)
-        Dim timewait As Long = (nx.Subtract(startrun).TotalMilliseconds)
+        Dim timewait As Long = nx.Subtract(startrun).TotalMilliseconds
         ' Sets the first due time to the aligned wait, then repeats at the plain interval. Later
         ' calls drift from the boundary only as far as the timer itself drifts.
         updateTimer.Change(timewait, Settings.TimerInterval)
@@ -1432,7 +1432,7 @@ Public Class CurrentPlugin
             Dim ECOFanCId As Integer = CreateRootDevice(ipadresse)
             ECOFanChildren(0, 0) = ECOFanCId
             ' Works by name because CreateRootDevice names the root after the address.
-            hs.SetDeviceValueByName(ipadresse, (1))
+            hs.SetDeviceValueByName(ipadresse, 1)
             Dim ECOFan As New ECOFanClass
 
             Dim ParentDevice As DeviceClass = hs.GetDeviceByRef(ECOFanCId)
@@ -1509,7 +1509,7 @@ Public Class CurrentPlugin
                         Dim devicenr As Integer = CreateChildDeviceK("CurrentDeactTimer")
                         If devicenr > 0 Then ParentDevice.AssociatedDevice_Add(hs, devicenr)
                         ECOFanChildren(0, i + 1) = devicenr
-                        hs.SetDeviceValueByRef(devicenr, (ECOFan.CurrentDeactTimer), True)
+                        hs.SetDeviceValueByRef(devicenr, ECOFan.CurrentDeactTimer, True)
                     Case 10 'FilterEOLMessage 
                         Dim devicenr As Integer = CreateChildDeviceH("FilterEOLMessage")
                         If devicenr > 0 Then ParentDevice.AssociatedDevice_Add(hs, devicenr)
