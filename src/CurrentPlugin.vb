@@ -1307,50 +1307,50 @@ Public Class CurrentPlugin
             'update stuff regarding device status (connected or disconnected)
 
             'look for all child devices to master device and update status.  
-            For Each _DeviceClass As DeviceClass In ECOFanList.Where(Function(d) d.Device_Type_String(hs).Contains("ECOFan Child"))
+            For Each childDevice As DeviceClass In ECOFanList.Where(Function(d) d.Device_Type_String(hs).Contains("ECOFan Child"))
                 ' Children are tied to a fan only by a case-insensitive match between the address
                 ' and the child's Location. CreateBasicDevice writes Settings.Location there, the
                 ' same value PostBackProc passes to CheckAndCreateDevices.
-                If StrComp(ipadres, _DeviceClass.Location(hs), CompareMethod.Text) = 0 Then
+                If StrComp(ipadres, childDevice.Location(hs), CompareMethod.Text) = 0 Then
                     'Update status related to this subdevice
 
-                    Select Case _DeviceClass.Name(hs)
+                    Select Case childDevice.Name(hs)
                         Case "HumSensor"
                         Case "Power"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.Power, True)
+                            hs.SetDeviceValueByRef(childDevice.Ref(hs), currentfan.Power, True)
                         Case "Overide"
                         Case "Speed"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.Speed, True)
+                            hs.SetDeviceValueByRef(childDevice.Ref(hs), currentfan.Speed, True)
                         Case "EcoMode"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.EcoMode, True)
+                            hs.SetDeviceValueByRef(childDevice.Ref(hs), currentfan.EcoMode, True)
                         Case "Mode"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.Mode, True)
+                            hs.SetDeviceValueByRef(childDevice.Ref(hs), currentfan.Mode, True)
                         Case "ManSpeed"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.ManSpeed, True)
+                            hs.SetDeviceValueByRef(childDevice.Ref(hs), currentfan.ManSpeed, True)
                         Case "HumSensorStat"
                         Case "10v Sensor"
                         Case "Humidity"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.Humidity, True)
+                            hs.SetDeviceValueByRef(childDevice.Ref(hs), currentfan.Humidity, True)
                         Case "HumTresh"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.HumTresh, True)
+                            hs.SetDeviceValueByRef(childDevice.Ref(hs), currentfan.HumTresh, True)
                         Case "AlarmStat"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.AlarmStat, True)
+                            hs.SetDeviceValueByRef(childDevice.Ref(hs), currentfan.AlarmStat, True)
                         Case "RelaySensorStat"
                         Case "PNTimerCountdown"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.PNTimerCountdown, True)
+                            hs.SetDeviceValueByRef(childDevice.Ref(hs), currentfan.PNTimerCountdown, True)
                         Case "CurrentNightTimer"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.CurrentNightTimer, True)
+                            hs.SetDeviceValueByRef(childDevice.Ref(hs), currentfan.CurrentNightTimer, True)
                         Case "CurrentPartyTimer"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.CurrentPartyTimer, True)
+                            hs.SetDeviceValueByRef(childDevice.Ref(hs), currentfan.CurrentPartyTimer, True)
                         Case "CurrentDeactTimer"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.CurrentDeactTimer, True)
+                            hs.SetDeviceValueByRef(childDevice.Ref(hs), currentfan.CurrentDeactTimer, True)
                         Case "FilterEOLMessage"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.FilterEOLMessage, True)
+                            hs.SetDeviceValueByRef(childDevice.Ref(hs), currentfan.FilterEOLMessage, True)
                         Case "RelaySensor"
                         Case "BoostMode"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.BoostMode, True)
+                            hs.SetDeviceValueByRef(childDevice.Ref(hs), currentfan.BoostMode, True)
                         Case "10v SensorActTresh"
-                            hs.SetDeviceValueByRef(_DeviceClass.Ref(hs), currentfan.i10vSensorActTresh, True)
+                            hs.SetDeviceValueByRef(childDevice.Ref(hs), currentfan.i10vSensorActTresh, True)
                         Case "10v SensorStat"
                         Case "SlaveDivSearch"
                         Case "SeachResponseIp"
