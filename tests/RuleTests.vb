@@ -1,5 +1,5 @@
 ''' <summary>
-''' The rules that the jobs rest on: the fan's status reply and command bytes, the plug-in's
+''' The rules that the host's calls rest on: the fan's status reply and command bytes, the plug-in's
 ''' collections, the counting of saved values, the matching of commands and the bounds of numbers.
 ''' </summary>
 Public Class RuleTests

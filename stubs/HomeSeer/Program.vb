@@ -1,5 +1,5 @@
-' Stand-in for the host program: listens for the plug-in on port 10400 and reaches each of its jobs
-' from commands typed one a line, printing what the plug-in answered.
+' Stand-in for the host program: listens for the plug-in on port 10400 and makes each of the host's
+' calls to it from commands typed one a line, printing what the plug-in answered.
 Imports System.Text
 Imports System.Web
 Imports HomeSeerAPI

@@ -1,9 +1,10 @@
 Imports System.Diagnostics
 
 ''' <summary>
-''' One test a job of ../shared/JOBS.md, through the plug-in's own code as the host reaches it.
+''' One test for each thing the host does with the plug-in, through the plug-in's own code as the
+''' host reaches it.
 ''' </summary>
-Public Class JobTests
+Public Class HostCallTests
 
     Private Shared Function RunPlugin(ByVal folder As String) As Process
         Dim start As New ProcessStartInfo("mono", """" & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HSPI_ECOFan.exe") & """ server=127.0.0.1")
